@@ -270,6 +270,56 @@ e:
     End Sub
 
     '''''''''''''''''''''''''''''''''''''''''''''''
+    ' サブルーチン：出力ファイルを準備する関数
+    ' パラメータ：
+    '       なし
+    ' 戻り値：なし
+    '============================================================================
+    Private Function lcmdInitDst(ByRef rPudtRpt As z0repInfo, vPlngPageNo As Integer) As Boolean
+        lcmdInitDst = False
+        On Error GoTo e
+        ' No workbook is open yet, so the first NEWPAGE creates it from the template.
+        rPudtRpt.objDst = Nothing
+        rPudtRpt.blnOpenDst = False
+        ' 正常終了
+        lcmdInitDst = True
+ex:
+        On Error GoTo 0
+        Exit Function
+e:
+        ' エラー処理
+        ErrAction(rPudtRpt, "CmdInitDst")
+        Resume ex
+    End Function
+
+    '''''''''''''''''''''''''''''''''''''''''''''''
+    ' サブルーチン：出力ファイルを保存する関数
+    ' パラメータ：
+    '       なし
+    ' 戻り値：なし
+    '============================================================================
+    Private Function lcmdSaveDst(ByRef rPudtRpt As z0repInfo, vPlngPageNo As Integer) As Boolean
+        lcmdSaveDst = False
+        On Error GoTo e
+        ' Named after the replay, so a prefix set by a replayed SETDSTPREFIX is part of the name.
+        rPudtRpt.strFilenameDst(vPlngPageNo) = lgetFilenameDst(rPudtRpt, vPlngPageNo)
+        If Not MclsApp.sSaveFile(rPudtRpt.udtApp, rPudtRpt.objDst, rPudtRpt(vPlngPageNo)) Then GoTo ex
+        ' PDFの場合は、lcmdShowPdfが開く名前で出力する
+        If "pdf".Equals(rPudtRpt.strOutputFormat) Then
+            If Not MclsApp.sExportPdf(rPudtRpt.udtApp, rPudtRpt.objDst, rPudtRpt(vPlngPageNo).Replace(".xlsx", ".pdf")) Then GoTo ex
+        End If
+        ' 正常終了
+        lcmdSaveDst = True
+ex:
+        On Error GoTo 0
+        Exit Function
+e:
+        ' エラー処理
+        ErrAction(rPudtRpt, "CmdSaveDst")
+        Resume ex
+    End Function
+
+    '''''''''''''''''''''''''''''''''''''''''''''''
     ' サブルーチン：出力ファイルをプリントする関数
     ' パラメータ：
     '       なし
