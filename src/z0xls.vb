@@ -527,10 +527,15 @@ L1:
                         b_colunm = b_colunm + 1
                         Dim decval As Decimal = 0
                         ' Decimal.TryParse follows the current culture. Numbers become numeric
-                        ' cells; other non-empty text gets a leading apostrophe, as sSetValue does
-                        ' for text-formatted cells.
+                        ' cells, a field starting with "=" a formula, as in sSetValue; other
+                        ' non-empty text gets a leading apostrophe, as sSetValue does for
+                        ' text-formatted cells.
                         If Decimal.TryParse(obj_cell, decval) Then
                             ws.Cell(b_line, b_colunm).Value = decval
+                        ElseIf obj_cell.StartsWith("=") Then
+                            ' A text field written by getCsvString is a formula such as ="a"&CHAR(44)&"b",
+                            ' which the sheet computes back to its text.
+                            ws.Cell(b_line, b_colunm).FormulaA1 = obj_cell
                         ElseIf Not String.IsNullOrEmpty(obj_cell) Then
                             ws.Cell(b_line, b_colunm).Value = "'" & obj_cell
                         Else
@@ -684,6 +689,27 @@ L1:
             ) As Boolean
 
         On Error GoTo L1
+        Dim ws_src As IXLWorksheet = rPobjFileSrc.Worksheet(vPstrPageSrc)
+        Dim ws_dts As IXLWorksheet = rPobjFileDst.Worksheet(vPstrPageDst)
+        Dim s_count As Integer = 0
+
+        ' The row count comes from the last used row of the whole source sheet, as sCopyFormatRow
+        ' takes its column count.
+        Dim used_range = ws_src.RangeUsed
+        If used_range IsNot Nothing Then
+            s_count = used_range.RangeAddress.LastAddress.RowNumber
+        End If
+
+        ' Source columns advance with destination columns.
+        Dim s_col_i As Integer = vPlngSrcStartCol
+        For d_col_i As Integer = vPlngDstStartCol To vPlngDstEndCol
+            ws_dts.Column(d_col_i).Style = ws_src.Column(s_col_i).Style
+            ws_dts.Column(d_col_i).Width = ws_src.Column(s_col_i).Width
+            For d_row_i As Integer = 1 To s_count
+                ws_dts.Cell(d_row_i, d_col_i).Style = ws_src.Cell(d_row_i, s_col_i).Style
+            Next d_row_i
+            s_col_i = s_col_i + 1
+        Next d_col_i
 
         sCopyFormatCol = True
 L0:
@@ -766,6 +792,9 @@ L1:
         On Error GoTo L1
         If vPstrValue <> "" Then
             Dim strColor() As String = vPstrValue.Split(",")
+            ' "r,g,b"
+            rPobjFile.Worksheet(vPstrPage).Cell(vPlngPosRow, vPlngPosCol).Style.Fill.BackgroundColor = _
+                XLColor.FromArgb(CInt(strColor(0)), CInt(strColor(1)), CInt(strColor(2)))
         End If
 
         sSetBgcolor = True
@@ -873,6 +902,7 @@ L1:
 
         On Error GoTo L1
 
+        lsetHFText(rPobjFile.Worksheet(vPstrPage).PageSetup.Header, vPlngPos, vPstrValue)
 
         sSetHeader = True
 L0:
@@ -894,6 +924,8 @@ L1:
 
         On Error GoTo L1
 
+        lsetHFText(rPobjFile.Worksheet(vPstrPage).PageSetup.Footer, vPlngPos, vPstrValue)
+
         sSetFooter = True
 L0:
         On Error GoTo 0
@@ -904,6 +936,20 @@ L1:
         Resume L0
     End Function
 
+    ' Position 1, 2, 3 is the left, centre, right part; other positions change nothing.
+    Private Sub lsetHFText(ByVal hf As IXLHeaderFooter, ByVal vPlngPos As Integer, ByVal vPstrValue As String)
+        Dim item As IXLHFItem = Nothing
+        Select Case vPlngPos
+            Case 1 : item = hf.Left
+            Case 2 : item = hf.Center
+            Case 3 : item = hf.Right
+        End Select
+        If Not item Is Nothing Then
+            item.Clear()
+            item.AddText(vPstrValue)
+        End If
+    End Sub
+
     Public Function sVPageBreak( _
             ByRef rPclsApp As z0xlsInfo, _
             ByRef rPobjFile As XLWorkbook, _
@@ -912,6 +958,10 @@ L1:
             ) As Boolean
 
         On Error GoTo L1
+        ' As sHPageBreak: the given column starts a new page, and 1 or lower adds nothing.
+        If vPlngPosCol > 1 Then
+            rPobjFile.Worksheet(vPstrPage).PageSetup.ColumnBreaks.Add(vPlngPosCol - 1)
+        End If
 
         sVPageBreak = True
 L0:
@@ -1033,6 +1083,9 @@ L1:
             ) As Boolean
 
         On Error GoTo L1
+        ' The sizes count rows and columns from the start cell.
+        rPobjFileDst.Worksheet(vPstrPageDst).Range(vPlngStartRow, vPlngStartCol, _
+            vPlngStartRow + vPlngMergeRowSize - 1, vPlngStartCol + vPlngMergeColSize - 1).Merge()
 
         sMergeCells = True
 L0:
@@ -1106,11 +1159,12 @@ L1:
             ) As Boolean
 
         Try
+            ' Pictures copied from the template keep their names; a hidden one is taken off the
+            ' sheet, a shown one stays.
             Dim ws As IXLWorksheet = rPobjFile.Worksheet(vPstrPage)
-            Dim pic As IXLPicture = ws.AddPicture("c:/temp/image1.png")
-            pic.Placement = XLPicturePlacement.FreeFloating
-            Dim oCell As IXLCell = rPobjFile.Worksheet(vPstrPage).Cell(1, 20)
-            pic.MoveTo(oCell)
+            If Not blnVisible AndAlso ws.Pictures.Contains(vPstrImgId) Then
+                ws.Pictures.Delete(vPstrImgId)
+            End If
         Catch ex As Exception
             ' pass
         End Try
@@ -1131,7 +1185,11 @@ L1:
             If String.IsNullOrEmpty(vPstrIndexes) Then
                 Return True
             End If
-          
+            ' The list holds 1-based character positions, e.g. "2,3".
+            Dim oText As IXLRichText = rPobjFile.Worksheet(vPstrPage).Cell(vPlngPosRow, vPlngPosCol).RichText
+            For Each strIndex As String In vPstrIndexes.Split(",")
+                oText.Substring(CInt(strIndex) - 1, 1).SetVerticalAlignment(XLFontVerticalTextAlignmentValues.Superscript)
+            Next
         Catch ex As Exception
             ' pass
         End Try
@@ -1146,8 +1204,24 @@ L1:
             ByVal vPstrFileName As String _
             ) As Boolean
 
-        sExportPdf = True
+        On Error GoTo L1
+        ' The saved workbook is converted by LibreOffice into the folder of vPstrFileName; the PDF
+        ' takes the workbook's base name.
+        Dim filepath As String = rPobjFile.CustomProperty("save_filename").Value
+        Dim converterInfo As New ProcessStartInfo("soffice", "--headless --convert-to pdf --outdir """ & _
+            Path.GetDirectoryName(Path.GetFullPath(vPstrFileName)) & """ """ & filepath & """")
+        converterInfo.UseShellExecute = False
+        Dim converter = Process.Start(converterInfo)
+        converter.WaitForExit()
 
+        sExportPdf = (converter.ExitCode = 0 And File.Exists(vPstrFileName))
+L0:
+        On Error GoTo 0
+        Exit Function
+
+L1:
+        ErrAction("sExportPdf")
+        Resume L0
     End Function
 
 End Class
