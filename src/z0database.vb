@@ -494,7 +494,31 @@ LOOP_EXIT:
                                 ByVal lngParamCnt As Integer, ByRef vntParamIds() As Object, ByRef vntParamValues() As Object, _
                                 ByVal lngResCnt As Integer, ByRef vntResIds() As Object, ByRef vntResValues() As Object) As Boolean
 
-        doProcedure = True
+        Dim cmd As NpgsqlCommand
+        Dim i As Integer
+
+        doProcedure = False
+        Try
+            ' Runs inside the current transaction when there is one.
+            cmd = New NpgsqlCommand(vpstr_procId, lvobj_db.clsConn, lvobj_db.clsTran)
+            cmd.CommandType = CommandType.StoredProcedure
+            For i = 0 To lngParamCnt - 1
+                cmd.Parameters.AddWithValue(vntParamIds(i), vntParamValues(i))
+            Next
+            For i = 0 To lngResCnt - 1
+                cmd.Parameters.Add(vntResIds(i), NpgsqlTypes.NpgsqlDbType.Unknown).Direction = ParameterDirection.Output
+            Next
+            cmd.ExecuteNonQuery()
+            ' Outputs are handed back in the order of vntResIds.
+            For i = 0 To lngResCnt - 1
+                vntResValues(i) = cmd.Parameters(vntResIds(i)).Value
+            Next
+            cmd.Dispose()
+            doProcedure = True
+        Catch ex As Exception
+            lsetError(ex.Message)
+        End Try
+
         Call lputLog("storedProcedure[" & vpstr_procId & "]", doProcedure)
 
     End Function
