@@ -13,4 +13,8 @@ Public Class NormalReport
     Public Function getPid() As String
         Return lvstr_pid
     End Function
+    'スクリプトのactionから、同名のメソッドを残りの引数で呼び出す
+    Public Function dispatch(ByVal vpobj_tool As Object, ByVal vpstr_method As String, ByVal vpstr_params() As String) As Object
+        Return CallByName(Me, vpstr_method, CallType.Method, vpstr_params)
+    End Function
 End Class
