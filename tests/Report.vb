@@ -10,7 +10,7 @@ Imports Xunit
 ' app.ini, the configuration INI, the script, the layout, the SQL and a template. Run calls
 ' printMain; Output opens the workbook it saved.
 Public Class Report
-    Public Const DB As String = "Host=127.0.0.1;Username=postgres;Password=secret;Database=torrelio"
+    Public Const DB As String = "Host=127.0.0.1;Port=5439;Username=postgres;Password=secret;Database=torrelio"
     Public Shared ReadOnly SJIS As Encoding = Encoding.GetEncoding(932)
     ' A 2x2 PNG, for the template's picture and the database's image field.
     Public Shared ReadOnly PNG As Byte() = Convert.FromBase64String(
