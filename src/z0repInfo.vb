@@ -29,7 +29,7 @@ Friend Class z0repInfo
 	Private	MstrPathDat					As String
 	Private	MstrPathCmd					As String
 
-	Private	MintFileDat					As Short
+	Private	MintFileDat					As StreamWriter
 	''' <summary>
 	''' The writer is only held here. This class never flushes or closes it, so whoever opens it
 	''' must close it.
@@ -141,7 +141,7 @@ Friend Class z0repInfo
 		End Set
 	End Property
 
-	Public	Property intFileDat() As short
+	Public	Property intFileDat() As StreamWriter
 		Get
 			intFileDat			= MintFileDat
 		End Get

@@ -1272,8 +1272,8 @@ e:
         MstrFileSize = strWork
 
         ' ファイル状態の初期化
-        rPudtRpt.intFileDat = 0
-        ' Nothing marks "no command writer open", which closeDat checks.
+        rPudtRpt.intFileDat = Nothing
+        ' Nothing marks "no writer open", which closeDat checks.
         rPudtRpt.intFileCmd = Nothing
         ' lngDatCount is both the number of pairs written and the loop bound of every replay.
         rPudtRpt.lngDatCount = 0
@@ -1415,11 +1415,9 @@ e:  ' エラー処理
         rPudtRpt.strFilenameCmd(lngFileNo) = lgetFilenameCmd(rPudtRpt, lngFileNo)
 
         ' データファイルのオープン
-        ' 空いているファイル番号を取得
-        rPudtRpt.intFileDat = FreeFile()
-        ' FileOpen in Output mode truncates an existing file. PrintLine writes in the system
-        ' default code page, not UTF-8 like the command file.
-        FileOpen(rPudtRpt.intFileDat, rPudtRpt.strFilenameDat(lngFileNo), OpenMode.Output, , , -1)
+        ' An existing file is truncated. The data file is Shift-JIS (code page 932), which sImport
+        ' reads, not UTF-8 like the command file.
+        rPudtRpt.intFileDat = New StreamWriter(rPudtRpt.strFilenameDat(lngFileNo), False, System.Text.Encoding.GetEncoding(932))
 
         ' コマンドファイルのオープン
         rPudtRpt.intFileCmd = New StreamWriter(rPudtRpt.strFilenameCmd(lngFileNo), False, System.Text.Encoding.UTF8)
@@ -1444,10 +1442,9 @@ e:  ' エラー処理
     Public Sub closeDat(ByRef rPudtRpt As z0repInfo)
         On Error GoTo e
         ' Close file.
-        If rPudtRpt.intFileDat <> 0 Then
-            FileClose(New Integer() {rPudtRpt.intFileDat})
-            ' 0 marks "no data file open"; FreeFile never returns 0.
-            rPudtRpt.intFileDat = 0
+        If rPudtRpt.intFileDat IsNot Nothing Then
+            rPudtRpt.intFileDat.Close()
+            rPudtRpt.intFileDat = Nothing
         End If
         ' Close file.
         If rPudtRpt.intFileCmd IsNot Nothing Then
@@ -1472,7 +1469,7 @@ e:  ' エラー処理
         If String.IsNullOrEmpty(vPstrLine) Then
             vPstrLine = ","
         End If
-        PrintLine(rPudtRpt.intFileDat, vPstrLine)
+        rPudtRpt.intFileDat.WriteLine(vPstrLine)
         putDatLine = True
 ex:
         On Error GoTo 0
@@ -1492,7 +1489,7 @@ e:  ' エラー処理
         putDatLineArray = False
         On Error GoTo e
         For i = LBound(vPstrLines) To UBound(vPstrLines)
-            PrintLine(rPudtRpt.intFileDat, vPstrLines(i))
+            rPudtRpt.intFileDat.WriteLine(vPstrLines(i))
         Next
         putDatLineArray = True
 ex:
