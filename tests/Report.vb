@@ -25,6 +25,8 @@ Public Class Report
                 cmd.ExecuteNonQuery()
             End Using
         End Using
+        ' The first report of the process decides whether commands are logged (debuglogfile).
+        Call New Report("").Run()
     End Sub
 
     Public Sub New(ByVal script As String, Optional ByVal sql As String = "", Optional ByVal dbconnect As String = DB)
