@@ -91,8 +91,9 @@ Public Class ScriptTests
     <Fact>
     Public Sub CellCommandsWriteFormulasAndFollowTheRow()
         Dim ws = Sheet("putline(x)" & vbLf & "putline(y)" & vbLf & "putcell($_row,1,next)" & vbLf &
-            "putformula(6,1,SUM(1\x2C2))" & vbLf & "putformula(6,2,R6C1*2)")
+            "putformula(6,1,SUM(1\x2C2))" & vbLf & "putformula(6,2,R6C1*2)" & vbLf & "putcell($_bodystartrow,3,$_headendcol)")
         Assert.Equal("next", ws.Cell(5, 1).GetString())
+        Assert.Equal(4.0, ws.Cell(3, 3).GetDouble())
         Assert.Equal(3.0, ws.Cell(6, 1).GetDouble())
         Assert.Equal(6.0, ws.Cell(6, 2).GetDouble())
     End Sub
