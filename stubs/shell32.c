@@ -24,7 +24,7 @@ int FindExecutable(const char *file, const char *dir, char *result)
     for (d = strtok_r(dirs, ":", &save); d; d = strtok_r(NULL, ":", &save)) {
         snprintf(path, sizeof path, "%s/xdg-open", d);
         if (access(path, X_OK) == 0) {
-            snprintf(result, 260, "%s", path);     /* MAX_PATH */
+            snprintf(result, 260, "%.259s", path);     /* MAX_PATH */
             free(dirs);
             return 42;
         }
