@@ -5,27 +5,27 @@ Imports Xunit
 Public Class ErrorTests
     <Fact>
     Public Sub MissingAppIniIsReported()
-        Dim r As New Report(ScriptTests.PAGE)
+        Dim r As New Report(Report.PAGE)
         File.Delete(Path.Combine(r.Dir, "app.ini"))
         Assert.Contains("app.ini｣が見つかりません。", r.Fails())
     End Sub
 
     <Fact>
     Public Sub MissingSettingIsReported()
-        Dim r As New Report(ScriptTests.PAGE)
+        Dim r As New Report(Report.PAGE)
         r.Write("report.ini", "[config]" & vbLf & "rptpath=out/" & vbLf)
         Assert.Contains("キー｢reptool.dir｣の取得に失敗しました。", r.Fails())
     End Sub
 
     <Fact>
     Public Sub MissingSqlSectionIsReported()
-        Dim r As New Report(ScriptTests.PAGE & "dbselect(nosuch,@rs)" & vbLf, "[items]" & vbLf & "select 1" & vbLf)
+        Dim r As New Report(Report.PAGE & "dbselect(nosuch,@rs)" & vbLf, "[items]" & vbLf & "select 1" & vbLf)
         Assert.Contains("SQLファイルに指定されたセクションが見つかりませんでした。", r.Fails())
     End Sub
 
     <Fact>
     Public Sub FailedConnectionIsReportedAndLogged()
-        Dim r As New Report(ScriptTests.PAGE, dbconnect:="Host=127.0.0.1;Port=1;Username=postgres;Password=secret;Database=torrelio")
+        Dim r As New Report(Report.PAGE, dbconnect:="Host=127.0.0.1;Port=1;Username=postgres;Password=secret;Database=torrelio")
         Assert.Contains("<z0oleDb:SYSTEM>", r.Fails())
         Assert.Contains("[Error]", r.Log("db.log"))
         Assert.DoesNotContain("secret", r.Log("db.log"))

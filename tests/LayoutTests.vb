@@ -4,17 +4,9 @@ Imports Xunit
 
 ' Job 9: page layout commands, written to the command file and replayed onto the sheet.
 Public Class LayoutTests
-    ' Runs the commands on one page; printMain's report parameters fill $p.
-    Private Shared Function Sheet(ByVal commands As String, ParamArray params() As String) As IXLWorksheet
-        Dim r As New Report("[Main]" & vbLf & "initparam(form,pid,p)" & vbLf & "deforgpage(org)" & vbLf & "defheadarea(head)" & vbLf &
-            "defbodyarea(body)" & vbLf & "pageopen(False,False)" & vbLf & commands & vbLf & "pageclose(False)" & vbLf & "printreport(1,False)" & vbLf)
-        Assert.True(r.Run(params))
-        Return r.Output()
-    End Function
-
     <Fact>
     Public Sub HeaderAndFooterFillTheNamedPart()
-        Dim ps = Sheet("putheader(center,Head)" & vbLf & "putfooter(right,Foot)" & vbLf & "putheader(middle,Lost)").PageSetup
+        Dim ps = Report.Sheet("putheader(center,Head)" & vbLf & "putfooter(right,Foot)" & vbLf & "putheader(middle,Lost)").PageSetup
         Assert.Equal("Head", ps.Header.Center.GetText(XLHFOccurrence.OddPages))
         Assert.Equal("Foot", ps.Footer.Right.GetText(XLHFOccurrence.OddPages))
         Assert.Equal("", ps.Header.Left.GetText(XLHFOccurrence.OddPages) & ps.Header.Right.GetText(XLHFOccurrence.OddPages))
@@ -22,26 +14,26 @@ Public Class LayoutTests
 
     <Fact>
     Public Sub PageBreaksStartTheGivenColumnAndRow()
-        Dim ps = Sheet("vpagebreak(3)" & vbLf & "hpagebreak(10)" & vbLf & "vpagebreak(1)").PageSetup
+        Dim ps = Report.Sheet("vpagebreak(3)" & vbLf & "hpagebreak(10)" & vbLf & "vpagebreak(1)").PageSetup
         Assert.Equal({2}, ps.ColumnBreaks)
         Assert.Equal({9}, ps.RowBreaks)
     End Sub
 
     <Fact>
     Public Sub MergeCellsTakesSizes()
-        Dim ws = Sheet("mergecells(7,2,2,3)")
+        Dim ws = Report.Sheet("mergecells(7,2,2,3)")
         Assert.Equal("B7:D8", Assert.Single(ws.MergedRanges).RangeAddress.ToStringRelative())
     End Sub
 
     <Fact>
     Public Sub SetCellBgColorFillsWithTheRgbColour()
-        Dim ws = Sheet("setcellbgcolor(8,5,$p)", "255,128,0")
+        Dim ws = Report.Sheet("setcellbgcolor(8,5,$a)", a:="255,128,0")
         Assert.Equal(Color.FromArgb(255, 128, 0).ToArgb(), ws.Cell(8, 5).Style.Fill.BackgroundColor.Color.ToArgb())
     End Sub
 
     <Fact>
     Public Sub SuperFontRaisesTheListedCharacters()
-        Dim rt = Sheet("putcell(9,1,m2x3)" & vbLf & "superfont(9,1,$p)", "2,4").Cell(9, 1).RichText
+        Dim rt = Report.Sheet("putcell(9,1,m2x3)" & vbLf & "superfont(9,1,$a)", a:="2,4").Cell(9, 1).RichText
         Dim raised = rt.Where(Function(s) s.VerticalAlignment = XLFontVerticalTextAlignmentValues.Superscript).Select(Function(s) s.Text)
         Assert.Equal("m2x3", rt.Text)
         Assert.Equal({"2", "3"}, raised)
@@ -50,7 +42,7 @@ Public Class LayoutTests
     <Fact>
     Public Sub FormatSpecialColCopiesWidthAndStyle()
         ' Template column 3 is 30 wide with C5 bold; the destination is column 5.
-        Dim ws = Sheet("formatspecialcol(5,0,3,1)")
+        Dim ws = Report.Sheet("formatspecialcol(5,0,3,1)")
         Assert.Equal(30.0, ws.Column(5).Width)
         Assert.True(ws.Cell(5, 5).Style.Font.Bold)
         Assert.False(ws.Cell(5, 6).Style.Font.Bold)
@@ -58,14 +50,14 @@ Public Class LayoutTests
 
     <Fact>
     Public Sub ShowImageTakesAHiddenPictureOff()
-        Assert.Empty(Sheet("showimage(logo,0)").Pictures)
-        Assert.Equal("logo", Assert.Single(Sheet("showimage(logo,1)").Pictures).Name)
+        Assert.Empty(Report.Sheet("showimage(logo,0)").Pictures)
+        Assert.Equal("logo", Assert.Single(Report.Sheet("showimage(logo,1)").Pictures).Name)
     End Sub
 
     ' The existing layout commands: setborder, formatspecialrow, formatspecialrowrange.
     <Fact>
     Public Sub BordersAndRowFormatsReachTheSheet()
-        Dim ws = Sheet("setborder(0,3,0,2,2,1,101000,1,1,1)" & vbLf & "formatspecialrow(0,12,5,1)" & vbLf & "formatspecialrowrange(14,1,5,1)")
+        Dim ws = Report.Sheet("setborder(0,3,0,2,2,1,101000,1,1,1)" & vbLf & "formatspecialrow(0,12,5,1)" & vbLf & "formatspecialrowrange(14,1,5,1)")
         Assert.NotEqual(XLBorderStyleValues.None, ws.Cell(3, 2).Style.Border.TopBorder)
         Assert.NotEqual(XLBorderStyleValues.None, ws.Cell(4, 2).Style.Border.BottomBorder)
         Assert.Equal(XLBorderStyleValues.None, ws.Cell(3, 2).Style.Border.LeftBorder)

@@ -5,7 +5,7 @@ Imports Xunit
 Public Class OutputTests
     <Fact>
     Public Sub DstpathPrefixAndSheetprefixNameTheOutput()
-        Dim r As New Report(ScriptTests.PAGE & "dstpath(out2/)" & vbLf & "pageopen(False,False)" & vbLf & "dstprefix(pre)" & vbLf &
+        Dim r As New Report(Report.PAGE & "dstpath(out2/)" & vbLf & "pageopen(False,False)" & vbLf & "dstprefix(pre)" & vbLf &
             "sheetprefix(Inv)" & vbLf & "pageclose(False)" & vbLf & "printreport(1,False)" & vbLf)
         Directory.CreateDirectory(Path.Combine(r.Dir, "out2"))
         Assert.True(r.Run())
@@ -18,7 +18,7 @@ Public Class OutputTests
     ' tempimage decodes the field (one leading character, then the PNG's hex digit pairs); putimage
     ' places it; a null field places none.
     Private Shared Function Pictures(ByVal item As String) As ClosedXML.Excel.Drawings.IXLPictures
-        Dim r As New Report(ScriptTests.PAGE & "new($p)" & vbLf & "addparam($p,$a)" & vbLf & "dbselect(img,@rs,$p)" & vbLf &
+        Dim r As New Report(Report.PAGE & "new($p)" & vbLf & "addparam($p,$a)" & vbLf & "dbselect(img,@rs,$p)" & vbLf &
             "pageopen(False,False)" & vbLf & "tempimage(pic,@rs.img)" & vbLf & "putimage(3,2,0,0,10,10,pic)" & vbLf &
             "pageclose(False)" & vbLf & "printreport(1,False)" & vbLf,
             "[img]" & vbLf & "select convert_to(substr(img::text, 2), 'UTF8') as img from t_item where item = '&1'" & vbLf)
@@ -39,7 +39,7 @@ Public Class OutputTests
 
     <Fact>
     Public Sub LogsListTheCommandsAndMaskThePassword()
-        Dim r As New Report(ScriptTests.PAGE & "dbselect(items,@rs)" & vbLf & "pageopen(False,False)" & vbLf & "putcell(3,1,$a)" & vbLf &
+        Dim r As New Report(Report.PAGE & "dbselect(items,@rs)" & vbLf & "pageopen(False,False)" & vbLf & "putcell(3,1,$a)" & vbLf &
             "pageclose(False)" & vbLf & "printreport(1,False)" & vbLf, "[items]" & vbLf & "select 1" & vbLf)
         r.Run("logged")
         Dim debug As String = r.Log("debug.log")

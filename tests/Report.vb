@@ -56,6 +56,18 @@ Public Class Report
         Directory.SetCurrentDirectory(Dir)
     End Sub
 
+    Friend Const PAGE As String = "[Main]" & vbLf & "initparam(form,pid,a)" & vbLf & "dbuse(True)" & vbLf & "deforgpage(org)" & vbLf &
+        "defheadarea(head)" & vbLf & "defbodyarea(body)" & vbLf
+
+    ' Runs Main (PAGE, the page commands, printreport) and the other sections; returns the sheet.
+    Friend Shared Function Sheet(ByVal commands As String, Optional ByVal sections As String = "", Optional ByVal sql As String = "",
+                                 Optional ByVal a As String = "") As IXLWorksheet
+        Dim r As New Report(PAGE & "pageopen(True,False)" & vbLf & commands & vbLf & "pageclose(False)" & vbLf &
+            "printreport(1,False)" & vbLf & sections, sql)
+        Assert.True(r.Run(a))
+        Return r.Output()
+    End Function
+
     ' Files are Shift-JIS, as the code reads them.
     Public Sub Write(ByVal name As String, ByVal text As String)
         File.WriteAllText(Path.Combine(Dir, name), text, SJIS)
