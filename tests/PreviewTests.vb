@@ -6,8 +6,7 @@ Imports Xunit
 Public Class PreviewTests
     <Fact>
     Public Sub PdfPreviewHandsThePdfToXdgOpen()
-        Dim r As New Report("[Main]" & vbLf & "deforgpage(org)" & vbLf & "defheadarea(head)" & vbLf & "defbodyarea(body)" & vbLf &
-            "pageopen(False,False)" & vbLf & "putcell(3,1,Hello)" & vbLf & "pageclose(False)" & vbLf & "printreport(1,True,,pdf)" & vbLf)
+        Dim r As New Report(Report.PAGE & "pageopen(False,False)" & vbLf & "putcell(3,1,Hello)" & vbLf & "pageclose(False)" & vbLf & "printreport(1,True,,pdf)" & vbLf)
         ' An xdg-open of the test's own, first on PATH, records what it is given.
         Dim bin As String = Path.Combine(r.Dir, "bin")
         Directory.CreateDirectory(bin)

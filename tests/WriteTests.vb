@@ -3,8 +3,7 @@ Imports Xunit
 
 ' Job 1: a report workbook from the database, through printMain.
 Public Class WriteTests
-    Const MAIN As String = "[Main]" & vbLf & "dbuse(True)" & vbLf & "deforgpage(org)" & vbLf & "defheadarea(head)" & vbLf &
-        "defbodyarea(body)" & vbLf & "dbselect(items,@rs)" & vbLf
+    Const MAIN As String = Report.PAGE & "dbselect(items,@rs)" & vbLf
 
     <Fact>
     Public Sub WritesTheTableRowsIntoTheTemplate()
