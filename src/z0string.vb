@@ -35,13 +35,15 @@ Public Class z0string
 
         Dim returnString As String = encoder.GetString(result)
 
-        Dim returnStringByte As Integer = System.Text.Encoding.GetEncoding(encType).GetByteCount(returnString) - startPosition + 1
-
-
         ' Removes the last character when the decoded text ends in character code 0.
         If Asc(VB.Strings.Right(returnString, 1)) = 0 Then
-            Return returnString.Substring(0, returnString.Length - 1)
-        ElseIf byteNum = returnStringByte - 1 Then
+            returnString = returnString.Substring(0, returnString.Length - 1)
+        End If
+
+        Dim returnStringByte As Integer = System.Text.Encoding.GetEncoding(encType).GetByteCount(returnString)
+
+        ' A half character decoded to a whole one makes the text a byte longer: it is removed too.
+        If byteNum = returnStringByte - 1 Then
             Return returnString.Substring(0, returnString.Length - 1)
         Else
             Return returnString

@@ -613,8 +613,8 @@ L1:
             s_count = used_range.RangeAddress.LastAddress.ColumnNumber
         End If
 
-        ' Source rows advance with destination rows: destination 10 to 12 with source start 3
-        ' copies rows 3, 4 and 5.
+        ' Source rows advance with destination rows and start again after the source end:
+        ' destination 10 to 12 from source rows 3 to 4 copies rows 3, 4 and 3.
         Dim s_row_i As Integer = vPlngSrcStartRow
         For d_row_i As Integer = vPlngDstStartRow To vPlngDstEndRow
             Dim s_merge_ranges As New ArrayList
@@ -662,6 +662,7 @@ L1:
             Next s_range
 
             s_row_i = s_row_i + 1
+            If s_row_i > vPlngSrcEndRow Then s_row_i = vPlngSrcStartRow
         Next d_row_i
 
 
@@ -700,7 +701,7 @@ L1:
             s_count = used_range.RangeAddress.LastAddress.RowNumber
         End If
 
-        ' Source columns advance with destination columns.
+        ' Source columns advance with destination columns and start again after the source end.
         Dim s_col_i As Integer = vPlngSrcStartCol
         For d_col_i As Integer = vPlngDstStartCol To vPlngDstEndCol
             ws_dts.Column(d_col_i).Style = ws_src.Column(s_col_i).Style
@@ -709,6 +710,7 @@ L1:
                 ws_dts.Cell(d_row_i, d_col_i).Style = ws_src.Cell(d_row_i, s_col_i).Style
             Next d_row_i
             s_col_i = s_col_i + 1
+            If s_col_i > vPlngSrcEndCol Then s_col_i = vPlngSrcStartCol
         Next d_col_i
 
         sCopyFormatCol = True
@@ -1140,13 +1142,8 @@ L1:
             ByVal str_imageFilename As String _
             ) As Boolean
 
-        Try
-
-        Catch ex As Exception
-            ' pass
-        End Try
-
-        sAddOleObject = True
+        ' ClosedXML has no OLE objects: the copied file is placed as a picture, as sAddImage does.
+        sAddOleObject = sAddImage(rPclsApp, rPobjFile, vPstrPage, vPlngPosRow, vPlngPosCol, dbl_add_x, dbl_add_y, dbl_size_x, dbl_size_y, str_imageFilename)
     End Function
 
 
@@ -1185,8 +1182,10 @@ L1:
             If String.IsNullOrEmpty(vPstrIndexes) Then
                 Return True
             End If
-            ' The list holds 1-based character positions, e.g. "2,3".
-            Dim oText As IXLRichText = rPobjFile.Worksheet(vPstrPage).Cell(vPlngPosRow, vPlngPosCol).RichText
+            ' The list holds 1-based character positions, e.g. "2,3". A formula cell is left as it is.
+            Dim oCell As IXLCell = rPobjFile.Worksheet(vPstrPage).Cell(vPlngPosRow, vPlngPosCol)
+            If oCell.HasFormula Then Return True
+            Dim oText As IXLRichText = oCell.RichText
             For Each strIndex As String In vPstrIndexes.Split(",")
                 oText.Substring(CInt(strIndex) - 1, 1).SetVerticalAlignment(XLFontVerticalTextAlignmentValues.Superscript)
             Next

@@ -33,10 +33,26 @@ Public Class LayoutTests
 
     <Fact>
     Public Sub SuperFontRaisesTheListedCharacters()
-        Dim rt = Report.Sheet("putcell(9,1,m2x3)" & vbLf & "superfont(9,1,$a)", a:="2,4").Cell(9, 1).RichText
+        ' A putline cell is a formula, which is left as it is.
+        Dim ws = Report.Sheet("putcell(9,1,m2x3)" & vbLf & "superfont(9,1,$a)" & vbLf & "putline(m2 wire)" & vbLf & "superfont(3,1,$a)", a:="2,4")
+        Dim rt = ws.Cell(9, 1).RichText
         Dim raised = rt.Where(Function(s) s.VerticalAlignment = XLFontVerticalTextAlignmentValues.Superscript).Select(Function(s) s.Text)
         Assert.Equal("m2x3", rt.Text)
         Assert.Equal({"2", "3"}, raised)
+        Assert.Equal("m2 wire", ws.Cell(3, 1).GetString())
+    End Sub
+
+    ' Past the end of the source rows the format starts again at their first row (template C5 is bold).
+    <Fact>
+    Public Sub RowFormatsRepeatTheSourceRows()
+        Dim ws = Report.Sheet("formatspecialrowrange(8,4,5,1)")
+        Assert.True({8, 9, 10, 11}.All(Function(n) ws.Cell(n, 3).Style.Font.Bold))
+        Dim r As New Report(Report.PAGE & "pageopen(True,True)" & vbLf & "putline(a)" & vbLf & "putline(b)" & vbLf & "putline(c)" & vbLf &
+            "pageclose(False)" & vbLf & "printreport(1,False)" & vbLf)
+        r.Write("src/T.def", "[define]" & vbLf & "org=Sheet1" & vbLf & "[name]" & vbLf & "head=1,1,4,4" & vbLf & "body=5,1,5,4" & vbLf)
+        Assert.True(r.Run())
+        ws = r.Output()
+        Assert.True({5, 6, 7}.All(Function(n) ws.Cell(n, 3).Style.Font.Bold))
     End Sub
 
     <Fact>

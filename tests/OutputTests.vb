@@ -38,6 +38,14 @@ Public Class OutputTests
     End Sub
 
     <Fact>
+    Public Sub PutolePlacesTheFileAsAPicture()
+        Dim file As String = Path.Combine(Path.GetTempPath(), "torrelio-ole.png")
+        IO.File.WriteAllBytes(file, Report.PNG)
+        Dim placed = Report.Sheet("putole(3,2,0,0,10,10,$a)", a:=file).Pictures.Single(Function(p) p.Name <> "logo")
+        Assert.Equal("B3", placed.TopLeftCell.Address.ToStringRelative())
+    End Sub
+
+    <Fact>
     Public Sub LogsListTheCommandsAndMaskThePassword()
         Dim r As New Report(Report.PAGE & "dbselect(items,@rs)" & vbLf & "pageopen(False,False)" & vbLf & "putcell(3,1,$a)" & vbLf &
             "pageclose(False)" & vbLf & "printreport(1,False)" & vbLf, "[items]" & vbLf & "select 1" & vbLf)

@@ -41,8 +41,9 @@ Public Class ScriptTests
         Dim ws = Report.Sheet("concatenate($v,ab,$a,cd)" & vbLf & "putcell(3,1,$v)" & vbLf &
             "substring($v,あいうえ,3,4)" & vbLf & "putcell(3,2,$v)" & vbLf & "substring($v,あいうえ,5,0)" & vbLf & "putcell(3,3,$v)" & vbLf &
             "formatstring($v,42,No.{0})" & vbLf & "putcell(3,4,$v)" & vbLf & "formatstring($v,,No.{0})" & vbLf & "putcell(3,5,$v)" & vbLf &
-            "multiline($v,abcdef,4,1)" & vbLf & "putcell(3,6,$v)" & vbLf & "multiline($v,abcdef,4,2)" & vbLf & "putcell(3,7,$v)", a:="日本")
-        Assert.Equal({"ab日本cd", "いう", "うえ", "No.42", "", "ef", ""}, Row(ws, 3, 7))
+            "multiline($v,abcdef,4,1)" & vbLf & "putcell(3,6,$v)" & vbLf & "multiline($v,abcdef,4,2)" & vbLf & "putcell(3,7,$v)" & vbLf &
+            "substring($v,日本語,1,3)" & vbLf & "putcell(3,8,$v)" & vbLf & "substring($v,日本語,3,3)" & vbLf & "putcell(3,9,$v)", a:="日本")
+        Assert.Equal({"ab日本cd", "いう", "うえ", "No.42", "", "ef", "", "日", "本"}, Row(ws, 3, 9))
     End Sub
 
     <Fact>
