@@ -111,7 +111,7 @@ Public Class z0database
 					lint_commentIndex2 = InStr(lstr_Line, "*/")
 
 					If (lint_commentIndex1 Or lint_commentIndex2) Then
-						If ((lint_commentIndex1 And lint_commentIndex2 And (lint_commentIndex1 < lint_commentIndex2)) Or _
+						If ((lint_commentIndex1 > 0 And lint_commentIndex2 > 0 And (lint_commentIndex1 < lint_commentIndex2)) Or _
 							(lint_commentIndex1 > 0 And lint_commentIndex2 = 0)) Then
 							If lint_commentIndex2 > 0 Then
 								lstr_Line = Left(lstr_Line, lint_commentIndex1 - 1) & Mid(lstr_Line, lint_commentIndex2 + 2)
@@ -681,7 +681,8 @@ LOOP_EXIT:
 
         On Error Resume Next
 
-        Call lvcls_ado.moveNext(CType(vpcls_rs.objRs, z0oleDbRecordSet))
+        moveNext = lvcls_ado.moveNext(CType(vpcls_rs.objRs, z0oleDbRecordSet))
+        If Not moveNext Then lsetError(lvcls_ado.getLastError())
 
         On Error GoTo 0
     End Function

@@ -414,6 +414,8 @@ ERR_CATCH:
         If vpobj_rs.clsRdr.Read() = False Then
             vpobj_rs.blnEOF = True
         End If
+        moveNext = (Err.Number = 0)
+        If Not moveNext Then Call lsetErrorException()
         On Error GoTo 0
     End Function
 

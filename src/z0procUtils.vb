@@ -57,9 +57,8 @@ Friend Class z0procUtils
 	'''<param name="rpstr_params">格納配列</param>
 	Public Sub getParams(ByVal vpstr_value As String, _
 							ByRef rpstr_params() As String)
-		' Only one trailing ":" is removed before the split, and only when it is the last
-		' character.
-		If Right(vpstr_value, 1) = ":" Then
+		' The trailing backspace that addParam leaves is removed before the split.
+		If Right(vpstr_value, 1) = vbBack Then
 			vpstr_value = Left(vpstr_value, Len(vpstr_value) - 1)
 		End If
 		lvcls_str.split_Renamed(vpstr_value, vbBack, rpstr_params)

@@ -36,7 +36,7 @@ Public Class z0string
         Dim returnString As String = encoder.GetString(result)
 
         ' Removes the last character when the decoded text ends in character code 0.
-        If Asc(VB.Strings.Right(returnString, 1)) = 0 Then
+        If returnString <> "" AndAlso Asc(VB.Strings.Right(returnString, 1)) = 0 Then
             returnString = returnString.Substring(0, returnString.Length - 1)
         End If
 
@@ -282,7 +282,8 @@ Public Class z0string
         Dim iStr As Short
         Dim iSpl As Short
 
-        iStr = VB.Len(psChar)
+        ' Counted in Shift-JIS bytes, as midValue takes its start; Nothing counts as "".
+        iStr = lenByte(psChar & "", "shift-jis")
         iSpl = iStr - piLen + 1
         If iSpl <= 0 Then iSpl = 1
         rightValue = midValue(psChar, iSpl, piLen)

@@ -64,5 +64,6 @@ Public Class HelperTests
             s.roundValue(1.21, 1, "up"), s.roundValue(-1.29, 1, "down"), s.roundValue(1.2, 1, "other")})
         Assert.Equal("b", s.toknitem(",", "a, b ,c", 1))
         Assert.Equal(4, s.length("aあb"))
+        Assert.Equal("語", s.rightValue("日本語", 2))
     End Sub
 End Class

@@ -42,8 +42,9 @@ Public Class ScriptTests
             "substring($v,あいうえ,3,4)" & vbLf & "putcell(3,2,$v)" & vbLf & "substring($v,あいうえ,5,0)" & vbLf & "putcell(3,3,$v)" & vbLf &
             "formatstring($v,42,No.{0})" & vbLf & "putcell(3,4,$v)" & vbLf & "formatstring($v,,No.{0})" & vbLf & "putcell(3,5,$v)" & vbLf &
             "multiline($v,abcdef,4,1)" & vbLf & "putcell(3,6,$v)" & vbLf & "multiline($v,abcdef,4,2)" & vbLf & "putcell(3,7,$v)" & vbLf &
-            "substring($v,日本語,1,3)" & vbLf & "putcell(3,8,$v)" & vbLf & "substring($v,日本語,3,3)" & vbLf & "putcell(3,9,$v)", a:="日本")
-        Assert.Equal({"ab日本cd", "いう", "うえ", "No.42", "", "ef", "", "日", "本"}, Row(ws, 3, 9))
+            "substring($v,日本語,1,3)" & vbLf & "putcell(3,8,$v)" & vbLf & "substring($v,日本語,3,3)" & vbLf & "putcell(3,9,$v)" & vbLf &
+            "substring($v,あいうえ,9,0)" & vbLf & "putcell(3,10,$v)", a:="日本")
+        Assert.Equal({"ab日本cd", "いう", "うえ", "No.42", "", "ef", "", "日", "本", ""}, Row(ws, 3, 10))
     End Sub
 
     <Fact>
@@ -72,7 +73,7 @@ Public Class ScriptTests
     <Fact>
     Public Sub DbselectTakesQuotedParameters()
         Dim ws = Report.Sheet("new($p)" & vbLf & "addparam($p,$a)" & vbLf & "dbselect(echo,@rs,$p)" & vbLf & "putline(@rs.v,@rs.n#)", "",
-            "[other]" & vbLf & "select 1" & vbLf & "[echo]" & vbLf & "select '&1' as v, 2 as n -- comment" & vbLf, a:="O'Brien日本")
+            "[other]" & vbLf & "select 1" & vbLf & "[echo]" & vbLf & "select /* echo */ '&1' as v, 2 as n -- comment" & vbLf, a:="O'Brien日本")
         Assert.Equal("O'Brien日本", ws.Cell(3, 1).GetString())
         Assert.Equal(2.0, ws.Cell(3, 2).GetDouble())
     End Sub
