@@ -1210,6 +1210,8 @@ e:  ' エラー処理
         lcommandLoop = True
 ex:
         On Error GoTo 0
+        ' A failed command leaves the reader open until here.
+        If Not swCmdReader Is Nothing Then swCmdReader.Close()
         Exit Function
 e:
         ' エラー処理
@@ -1978,6 +1980,12 @@ e:  ' エラー処理
         doPrint = True
 ex:
         On Error GoTo 0
+        ' A failed step still closes the workbooks and the template streams.
+        If Not doPrint Then
+            Call lcmdCloseDst(rPudtRpt, lngPageNo)
+            Call lcmdCloseSrc(rPudtRpt)
+            Call lcmdTermApp(rPudtRpt)
+        End If
         Exit Function
 e:  ' エラー処理
         ErrAction(rPudtRpt, "doPrint")
@@ -2013,6 +2021,12 @@ e:  ' エラー処理
         doPrintSet = True
 ex:
         On Error GoTo 0
+        ' A failed step still closes the workbooks and the template streams.
+        If Not doPrintSet Then
+            Call lcmdCloseDst(rPudtRpt, 0)
+            Call lcmdCloseSrc(rPudtRpt)
+            Call lcmdTermApp(rPudtRpt)
+        End If
         Exit Function
 e:  ' エラー処理
         ErrAction(rPudtRpt, "doPrintSet")
@@ -2074,6 +2088,12 @@ e:  ' エラー処理
 ex:
         z0logger.debug(rPudtRpt.strPID & ",doPreview() = " & doPreview.ToString())
         On Error GoTo 0
+        ' A failed step still closes the workbooks and the template streams.
+        If Not doPreview Then
+            Call lcmdCloseDst(rPudtRpt, 0)
+            Call lcmdCloseSrc(rPudtRpt)
+            Call lcmdTermApp(rPudtRpt, False)
+        End If
         Exit Function
 e:  ' エラー処理
         ErrAction(rPudtRpt, "doPreview")

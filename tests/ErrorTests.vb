@@ -30,4 +30,16 @@ Public Class ErrorTests
         Assert.Contains("[Error]", r.Log("db.log"))
         Assert.DoesNotContain("secret", r.Log("db.log"))
     End Sub
+
+    ' A replayed command that fails (row 0) stops printing; the command file and the template are
+    ' closed all the same, so they open unshared.
+    <Fact>
+    Public Sub FailedPrintStepClosesItsFiles()
+        Dim r As New Report(Report.PAGE & "pageopen(False,False)" & vbLf & "putcell(0,0,x)" & vbLf & "pageclose(False)" & vbLf &
+            "printreport(0,True,False)" & vbLf)
+        Assert.Contains("CmdSetValue", r.Fails())
+        For Each f As String In r.Files("work", "*.txt").Concat(r.Files("src", "T.xlsx"))
+            File.Open(f, FileMode.Open, FileAccess.ReadWrite, FileShare.None).Dispose()
+        Next
+    End Sub
 End Class
