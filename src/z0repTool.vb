@@ -339,7 +339,7 @@ Friend Class z0repTool
             Next
         Else
             str_samp_name = Nothing
-            str_param_value = Nothing
+            str_samp_value = Nothing
         End If
         If Not lvcls_db.doProcedure(str_procname, lng_paramcount, str_param_name, str_param_value, lng_samp_count, str_samp_name, str_samp_value) Then
             lsetError(lvcls_db.getLastError())
@@ -1587,7 +1587,7 @@ lbl_exit:
             Dim source As Byte() = bData
             If source Is Nothing Then Return Nothing
             Dim len As Integer = ((source.Length - 1) / 2)
-            Dim ret(len) As Byte
+            Dim ret(len - 1) As Byte
             Dim i As Integer = 1
             Dim j As Integer = 0
             While i < source.Length

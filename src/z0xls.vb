@@ -553,6 +553,7 @@ L1:
             par.Close()
         Catch ex As Exception
             z0logger.debug(ex.Message)
+            par.Close()
             Throw ex
         End Try
 
@@ -648,10 +649,10 @@ L1:
                        Exit For 
                     End If
                 Next d_range
-                ' Once one source merge already has a destination merge starting in the same
-                ' column, the rest of this row's merges are skipped too.
+                ' A source merge that already has a destination merge starting in the same column
+                ' is skipped; the row's other merges are still made.
                 If s_flag Then
-                    Exit For
+                    Continue For
                 Else
                     ws_dts.Range(d_row_i,
                                     s_range.RangeAddress.FirstAddress.ColumnNumber,
