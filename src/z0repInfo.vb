@@ -29,12 +29,12 @@ Friend Class z0repInfo
 	Private	MstrPathDat					As String
 	Private	MstrPathCmd					As String
 
-	Private	MintFileDat					As StreamWriter
+	Private	MswFileDat					As StreamWriter
 	''' <summary>
 	''' The writer is only held here. This class never flushes or closes it, so whoever opens it
 	''' must close it.
 	''' </summary>
-	Private	MintFileCmd					As StreamWriter
+	Private	MswFileCmd					As StreamWriter
 	Private	MlngDatCount				As Integer
 
 	Private	MintFilenameDstCnt			As Short
@@ -141,20 +141,20 @@ Friend Class z0repInfo
 		End Set
 	End Property
 
-	Public	Property intFileDat() As StreamWriter
+	Public	Property swFileDat() As StreamWriter
 		Get
-			intFileDat			= MintFileDat
+			swFileDat			= MswFileDat
 		End Get
 		Set
-			MintFileDat			= value
+			MswFileDat			= value
 		End Set
 	End Property
-	Public	Property intFileCmd() As StreamWriter
+	Public	Property swFileCmd() As StreamWriter
 		Get
-			intFileCmd			= MintFileCmd
+			swFileCmd			= MswFileCmd
 		End Get
 		Set
-			MintFileCmd			= value
+			MswFileCmd			= value
 		End Set
 	End Property
 	Public	Property lngDatCount() As Integer

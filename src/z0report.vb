@@ -1274,9 +1274,9 @@ e:
         MstrFileSize = strWork
 
         ' ファイル状態の初期化
-        rPudtRpt.intFileDat = Nothing
+        rPudtRpt.swFileDat = Nothing
         ' Nothing marks "no writer open", which closeDat checks.
-        rPudtRpt.intFileCmd = Nothing
+        rPudtRpt.swFileCmd = Nothing
         ' lngDatCount is both the number of pairs written and the loop bound of every replay.
         rPudtRpt.lngDatCount = 0
 
@@ -1419,10 +1419,10 @@ e:  ' エラー処理
         ' データファイルのオープン
         ' An existing file is truncated. The data file is Shift-JIS (code page 932), which sImport
         ' reads, not UTF-8 like the command file.
-        rPudtRpt.intFileDat = New StreamWriter(rPudtRpt.strFilenameDat(lngFileNo), False, System.Text.Encoding.GetEncoding(932))
+        rPudtRpt.swFileDat = New StreamWriter(rPudtRpt.strFilenameDat(lngFileNo), False, System.Text.Encoding.GetEncoding(932))
 
         ' コマンドファイルのオープン
-        rPudtRpt.intFileCmd = New StreamWriter(rPudtRpt.strFilenameCmd(lngFileNo), False, System.Text.Encoding.UTF8)
+        rPudtRpt.swFileCmd = New StreamWriter(rPudtRpt.strFilenameCmd(lngFileNo), False, System.Text.Encoding.UTF8)
 
         ' オープンしたファイル数を記録
         rPudtRpt.lngDatCount = rPudtRpt.lngDatCount + 1
@@ -1444,14 +1444,14 @@ e:  ' エラー処理
     Public Sub closeDat(ByRef rPudtRpt As z0repInfo)
         On Error GoTo e
         ' Close file.
-        If rPudtRpt.intFileDat IsNot Nothing Then
-            rPudtRpt.intFileDat.Close()
-            rPudtRpt.intFileDat = Nothing
+        If rPudtRpt.swFileDat IsNot Nothing Then
+            rPudtRpt.swFileDat.Close()
+            rPudtRpt.swFileDat = Nothing
         End If
         ' Close file.
-        If rPudtRpt.intFileCmd IsNot Nothing Then
-            rPudtRpt.intFileCmd.Close()
-            rPudtRpt.intFileCmd = Nothing
+        If rPudtRpt.swFileCmd IsNot Nothing Then
+            rPudtRpt.swFileCmd.Close()
+            rPudtRpt.swFileCmd = Nothing
         End If
 ex:
         On Error GoTo 0
@@ -1471,7 +1471,7 @@ e:  ' エラー処理
         If String.IsNullOrEmpty(vPstrLine) Then
             vPstrLine = ","
         End If
-        rPudtRpt.intFileDat.WriteLine(vPstrLine)
+        rPudtRpt.swFileDat.WriteLine(vPstrLine)
         putDatLine = True
 ex:
         On Error GoTo 0
@@ -1491,7 +1491,7 @@ e:  ' エラー処理
         putDatLineArray = False
         On Error GoTo e
         For i = LBound(vPstrLines) To UBound(vPstrLines)
-            rPudtRpt.intFileDat.WriteLine(vPstrLines(i))
+            rPudtRpt.swFileDat.WriteLine(vPstrLines(i))
         Next
         putDatLineArray = True
 ex:
@@ -1524,7 +1524,7 @@ e:  ' エラー処理
         strValue = MC_CMD_NEWPAGE
         strValue = strValue & MC_CMDDELIMITER & vPstrPage
 
-        cmdPrintLine(rPudtRpt.intFileCmd, strValue)
+        cmdPrintLine(rPudtRpt.swFileCmd, strValue)
 
         putCmdNewPage = True
 ex:
@@ -1543,7 +1543,7 @@ e:  ' エラー処理
         strValue = MC_CMD_PAGENAME
         strValue = strValue & MC_CMDDELIMITER & vPstrPage
 
-        cmdPrintLine(rPudtRpt.intFileCmd, strValue)
+        cmdPrintLine(rPudtRpt.swFileCmd, strValue)
 
         putCmdPageName = True
 ex:
@@ -1566,7 +1566,7 @@ e:  ' エラー処理
         strValue = strValue & MC_CMDDELIMITER & vPlngPosRow
         strValue = strValue & MC_CMDDELIMITER & vPlngPosCol
 
-        cmdPrintLine(rPudtRpt.intFileCmd, strValue)
+        cmdPrintLine(rPudtRpt.swFileCmd, strValue)
 
         putCmdImport = True
 ex:
@@ -1585,7 +1585,7 @@ e:  ' エラー処理
         strValue = MC_CMD_SETSRC
         strValue = strValue & MC_CMDDELIMITER & vPstrPage
 
-        cmdPrintLine(rPudtRpt.intFileCmd, strValue)
+        cmdPrintLine(rPudtRpt.swFileCmd, strValue)
 
         putCmdSetSrc = True
 ex:
@@ -1604,7 +1604,7 @@ e:  ' エラー処理
         strValue = MC_CMD_SETFIRSTPAGENUMBER
         strValue = strValue & MC_CMDDELIMITER & vPlngPageNo
 
-        cmdPrintLine(rPudtRpt.intFileCmd, strValue)
+        cmdPrintLine(rPudtRpt.swFileCmd, strValue)
 
         putCmdSetFirstPageNumber = True
 ex:
@@ -1625,7 +1625,7 @@ e:  ' エラー処理
         strValue = strValue & MC_CMDDELIMITER & vPlngPosCol
         strValue = strValue & MC_CMDDELIMITER & vPstrValue
 
-        cmdPrintLine(rPudtRpt.intFileCmd, strValue)
+        cmdPrintLine(rPudtRpt.swFileCmd, strValue)
 
         putCmdSetValue = True
 ex:
@@ -1645,7 +1645,7 @@ e:  ' エラー処理
         strValue = strValue & MC_CMDDELIMITER & vPlngPosCol
         strValue = strValue & MC_CMDDELIMITER & vPstrValue
 
-        cmdPrintLine(rPudtRpt.intFileCmd, strValue)
+        cmdPrintLine(rPudtRpt.swFileCmd, strValue)
 
         putCmdSetcellBgcolor = True
 ex:
@@ -1668,7 +1668,7 @@ e:  ' エラー処理
         strValue = strValue & MC_CMDDELIMITER & vPlngPosCol
         strValue = strValue & MC_CMDDELIMITER & vPstrValue
 
-        cmdPrintLine(rPudtRpt.intFileCmd, strValue)
+        cmdPrintLine(rPudtRpt.swFileCmd, strValue)
 
         putCmdSetFormula = True
 ex:
@@ -1690,7 +1690,7 @@ e:  ' エラー処理
         strValue = strValue & MC_CMDDELIMITER & vPlngPosCol
         strValue = strValue & MC_CMDDELIMITER & vPstrValue
 
-        cmdPrintLine(rPudtRpt.intFileCmd, strValue)
+        cmdPrintLine(rPudtRpt.swFileCmd, strValue)
 
         putCmdSuperFont = True
 ex:
@@ -1711,7 +1711,7 @@ e:  ' エラー処理
         ' ends replay.
         strValue = strValue & MC_CMDDELIMITER
 
-        cmdPrintLine(rPudtRpt.intFileCmd, strValue)
+        cmdPrintLine(rPudtRpt.swFileCmd, strValue)
 
         putCmdCellsFit = True
 ex:
@@ -1737,7 +1737,7 @@ e:  ' エラー処理
         strValue = strValue & MC_CMDDELIMITER & vPlngWeight
         strValue = strValue & MC_CMDDELIMITER & vPlngColorIndex
 
-        cmdPrintLine(rPudtRpt.intFileCmd, strValue)
+        cmdPrintLine(rPudtRpt.swFileCmd, strValue)
 
         putCmdSetBorder = True
 ex:
@@ -1757,7 +1757,7 @@ e:  ' エラー処理
         strValue = strValue & MC_CMDDELIMITER & vPlngPos
         strValue = strValue & MC_CMDDELIMITER & vPstrValue
 
-        cmdPrintLine(rPudtRpt.intFileCmd, strValue)
+        cmdPrintLine(rPudtRpt.swFileCmd, strValue)
 
         putCmdSetHeader = True
 ex:
@@ -1777,7 +1777,7 @@ e:  ' エラー処理
         strValue = strValue & MC_CMDDELIMITER & vPlngPos
         strValue = strValue & MC_CMDDELIMITER & vPstrValue
 
-        cmdPrintLine(rPudtRpt.intFileCmd, strValue)
+        cmdPrintLine(rPudtRpt.swFileCmd, strValue)
 
         putCmdSetFooter = True
 ex:
@@ -1796,7 +1796,7 @@ e:  ' エラー処理
         strValue = MC_CMD_VPAGEBREAK
         strValue = strValue & MC_CMDDELIMITER & vPlngPosCol
 
-        cmdPrintLine(rPudtRpt.intFileCmd, strValue)
+        cmdPrintLine(rPudtRpt.swFileCmd, strValue)
 
         putCmdVPageBreak = True
 ex:
@@ -1815,7 +1815,7 @@ e:  ' エラー処理
         strValue = MC_CMD_HPAGEBREAK
         strValue = strValue & MC_CMDDELIMITER & vPlngPosRow
 
-        cmdPrintLine(rPudtRpt.intFileCmd, strValue)
+        cmdPrintLine(rPudtRpt.swFileCmd, strValue)
 
         putCmdHPageBreak = True
 ex:
@@ -1841,7 +1841,7 @@ e:  ' エラー処理
         strValue = strValue & MC_CMDDELIMITER & vPlngMeiStartRow
         strValue = strValue & MC_CMDDELIMITER & vPlngMeiEndRow
 
-        cmdPrintLine(rPudtRpt.intFileCmd, strValue)
+        cmdPrintLine(rPudtRpt.swFileCmd, strValue)
 
         putCmdFormatNormal = True
 ex:
@@ -1867,7 +1867,7 @@ e:  ' エラー処理
         strValue = strValue & MC_CMDDELIMITER & vPlngSrcEndRow
         strValue = strValue & MC_CMDDELIMITER & vPlngSrcEndCol
 
-        cmdPrintLine(rPudtRpt.intFileCmd, strValue)
+        cmdPrintLine(rPudtRpt.swFileCmd, strValue)
 
         putCmdFormatSpecial = True
 ex:
@@ -1889,7 +1889,7 @@ e:  ' エラー処理
         strValue = strValue & MC_CMDDELIMITER & vPlngSrcStartRow
         strValue = strValue & MC_CMDDELIMITER & vPlngSrcEndRow
 
-        cmdPrintLine(rPudtRpt.intFileCmd, strValue)
+        cmdPrintLine(rPudtRpt.swFileCmd, strValue)
 
         putCmdFormatSpecialRow = True
 ex:
@@ -1914,7 +1914,7 @@ e:  ' エラー処理
         strValue = strValue & MC_CMDDELIMITER & vPlngMergeRowSize
         strValue = strValue & MC_CMDDELIMITER & vPlngMergeColSize
 
-        cmdPrintLine(rPudtRpt.intFileCmd, strValue)
+        cmdPrintLine(rPudtRpt.swFileCmd, strValue)
 
         putCmdMergeCells = True
 ex:
@@ -1936,7 +1936,7 @@ e:  ' エラー処理
         strValue = strValue & MC_CMDDELIMITER & vPlngSrcStartCol
         strValue = strValue & MC_CMDDELIMITER & vPlngSrcEndCol
 
-        cmdPrintLine(rPudtRpt.intFileCmd, strValue)
+        cmdPrintLine(rPudtRpt.swFileCmd, strValue)
 
         putCmdFormatSpecialCol = True
 ex:
@@ -2114,7 +2114,7 @@ e:  ' エラー処理
         strValue = MC_CMD_SETDSTPREFIX
         strValue = strValue & MC_CMDDELIMITER & vPstrPrefixDst
 
-        cmdPrintLine(rPudtRpt.intFileCmd, strValue)
+        cmdPrintLine(rPudtRpt.swFileCmd, strValue)
 
         putCmdSetDstPrefix = True
 ex:
@@ -2187,7 +2187,7 @@ e:  ' エラー処理
         strValue = strValue & MC_CMDDELIMITER & dbl_size_y
         strValue = strValue & MC_CMDDELIMITER & str_imageFilename
 
-        cmdPrintLine(rPudtRpt.intFileCmd, strValue)
+        cmdPrintLine(rPudtRpt.swFileCmd, strValue)
 
         putCmdAddImage = True
 ex:
@@ -2210,7 +2210,7 @@ e:  ' エラー処理
         strValue = strValue & MC_CMDDELIMITER & vPstrId
         strValue = strValue & MC_CMDDELIMITER & vPstrFlg
 
-        cmdPrintLine(rPudtRpt.intFileCmd, strValue)
+        cmdPrintLine(rPudtRpt.swFileCmd, strValue)
 
         putCmdShowImage = True
 ex:
@@ -2239,7 +2239,7 @@ e:  ' エラー処理
         strValue = strValue & MC_CMDDELIMITER & dbl_size_y
         strValue = strValue & MC_CMDDELIMITER & str_imageFilename
 
-        cmdPrintLine(rPudtRpt.intFileCmd, strValue)
+        cmdPrintLine(rPudtRpt.swFileCmd, strValue)
 
         putCmdAddOle = True
 ex:
@@ -2265,7 +2265,7 @@ e:  ' エラー処理
         strValue = MC_CMD_SETSHEETPREFIX
         strValue = strValue & MC_CMDDELIMITER & vPstrPrefixSheet
 
-        cmdPrintLine(rPudtRpt.intFileCmd, strValue)
+        cmdPrintLine(rPudtRpt.swFileCmd, strValue)
 
         putCmdSetSheetPrefix = True
 ex:
