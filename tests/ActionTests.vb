@@ -1,6 +1,6 @@
 Imports Xunit
 
-' Job 12: action(method,args…) calls the business object's method of that name.
+' action(method,args…) calls the business object's method of that name.
 Public Class ActionTests
     <Fact>
     Public Sub ActionCallsTheNamedMethod()

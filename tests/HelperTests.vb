@@ -1,7 +1,7 @@
 Imports Xunit
 Imports torrelio
 
-' Job 14: the public helper classes, used directly by a caller.
+' The public helper classes, used directly by a caller.
 Public Class HelperTests
     Private ReadOnly r As New Report("", "[ins]" & vbLf & "insert into t_log values ('&1')" & vbLf &
         "[count]" & vbLf & "select count(*) as n from t_log where v = '&1'" & vbLf)

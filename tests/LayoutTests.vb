@@ -2,7 +2,7 @@ Imports System.Drawing
 Imports ClosedXML.Excel
 Imports Xunit
 
-' Job 9: page layout commands, written to the command file and replayed onto the sheet.
+' Page layout commands, written to the command file and replayed onto the sheet.
 Public Class LayoutTests
     <Fact>
     Public Sub HeaderAndFooterFillTheNamedPart()

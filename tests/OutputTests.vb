@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Xunit
 
-' Jobs 10, 11 and 13: output naming, images from the database, and the logs.
+' Output naming, images from the database, and the logs.
 Public Class OutputTests
     <Fact>
     Public Sub DstpathPrefixAndSheetprefixNameTheOutput()

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Xunit
 
-' Job 2: printreport(1,True,,pdf) exports a PDF beside the workbook and opens it with the program
+' printreport(1,True,,pdf) exports a PDF beside the workbook and opens it with the program
 ' that FindExecutable names.
 Public Class PreviewTests
     <Fact>

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Xunit
 
-' Job 3: printreport(0…) saves, then prints every sheet through Excel; the stand-in (stubs/ole32.c)
+' printreport(0…) saves, then prints every sheet through Excel; the stand-in (stubs/ole32.c)
 ' writes a line per printed sheet to the file that EXCEL_PRINTOUT names.
 Public Class PrintTests
     ' Runs two pages and then the given commands through printMain, with printer.P1 configured.

@@ -1,6 +1,6 @@
 Imports Xunit
 
-' Job 6: dbprocedure calls a PostgreSQL function; its first output 0 means success.
+' dbprocedure calls a PostgreSQL function; its first output 0 means success.
 Public Class ProcedureTests
     ' The command after dbprocedure is unknown, so reaching it shows that the script went on.
     Private Shared Function RunProcedure(ByVal proc As String, ByVal code As String) As String

@@ -1,7 +1,7 @@
 Imports ClosedXML.Excel
 Imports Xunit
 
-' Jobs 5, 7, 8 and the cell commands: script values, text, control flow, written to a page.
+' Script values, text, control flow and cell commands, written to a page.
 Public Class ScriptTests
     Private Shared Function Row(ByVal ws As IXLWorksheet, ByVal rowNo As Integer, ByVal count As Integer) As String()
         Return Enumerable.Range(1, count).Select(Function(c) ws.Cell(rowNo, c).GetString()).ToArray()

@@ -1,7 +1,7 @@
 Imports ClosedXML.Excel
 Imports Xunit
 
-' Job 1: a report workbook from the database, through printMain.
+' A report workbook from the database, through printMain.
 Public Class WriteTests
     Const MAIN As String = Report.PAGE & "dbselect(items,@rs)" & vbLf
 
